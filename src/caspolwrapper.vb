@@ -115,10 +115,10 @@ End Class
         End Sub
 
         ''' <summary>
-        ''' The trailing separator of the runtime directory is relied on here, so the policy being
-        ''' changed is always that of the runtime running this code.
+        ''' caspol.exe is taken from the runtime directory, with or without a trailing separator, so
+        ''' the policy being changed is always that of the runtime running this code.
         ''' </summary>
-        Private Shared _caspolPath As String = RuntimeEnvironment.GetRuntimeDirectory & "caspol.exe"
+        Private Shared _caspolPath As String = IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.exe")
 
         Private Shared Function Run(ByVal args As String) As String
             Dim psi As System.Diagnostics.ProcessStartInfo

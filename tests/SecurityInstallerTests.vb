@@ -1,0 +1,65 @@
+''' <summary>
+''' Every test uses the one machine policy of the caspol.exe stand-in in the runtime directory, and
+''' starts from a fresh one.
+''' </summary>
+Public Class SecurityInstallerTests
+
+    Private Shared _caspolPath As String = IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.exe")
+    Private Shared _programPath As String = GetType(CaspolInstaller).Assembly.Location
+
+    Public Sub New()
+        IO.File.Delete(IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.policy"))
+    End Sub
+
+    Private Shared Function Run(ByVal file As String, ByVal args As String) As String
+        Dim psi As New System.Diagnostics.ProcessStartInfo(file, args)
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        Dim p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+        Dim output As String = p.StandardOutput.ReadToEnd
+        p.WaitForExit()
+        Return output
+    End Function
+
+    Private Shared Function Policy() As String
+        Return Run(_caspolPath, "-machine -listdescription")
+    End Function
+
+    Private Shared Function Listing(ByVal ParamArray rows As String()) As String
+        Return "Full Trust Assemblies:" & vbCrLf & "1. All_Code: All code: Nothing" & vbCrLf & _
+            String.Join(vbCrLf, rows) & vbCrLf & "Success" & vbCrLf
+    End Function
+
+    Private Shared ReadOnly Property ProductsRow() As String
+        Get
+            Dim key As Byte() = Reflection.AssemblyName.GetAssemblyName(_programPath).GetPublicKey()
+            Return "1.2. VALDEZO_Products: StrongName - " & BitConverter.ToString(key).Replace("-", "") & ": FullTrust"
+        End Get
+    End Property
+
+    <Fact()> _
+    Public Sub SetSecurityAddsBothGroupsToFreshPolicy()
+        CaspolInstaller.SetSecurity()
+        Assert.Equal(Listing("1.1. My_Computer_Zone: Zone - MyComputer: FullTrust", ProductsRow), Policy())
+    End Sub
+
+    <Fact()> _
+    Public Sub InstallUtilAddsBothGroups()
+        ' Mono's installutil reads an argument starting with "/" as an option, so the path is relative.
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(_programPath)
+        Run(IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "installutil.exe"), """" & IO.Path.GetFileName(_programPath) & """")
+        Assert.Equal(Listing("1.1. My_Computer_Zone: Zone - MyComputer: FullTrust", ProductsRow), Policy())
+    End Sub
+
+    <Fact()> _
+    Public Sub ExistingGroupsAreChangedOrKeptNotAddedAgain()
+        ' my_computer_zone, in other letter case, is the existing My_Computer_Zone and is changed;
+        ' an existing VALDEZO_Products is kept with its own membership.
+        Run(_caspolPath, "-machine -quiet -addgroup 1. -zone Internet Nothing -name my_computer_zone")
+        Run(_caspolPath, "-machine -quiet -addgroup 1. -zone Internet FullTrust -name VALDEZO_Products")
+        CaspolInstaller.SetSecurity()
+        Assert.Equal(Listing("1.1. my_computer_zone: Zone - MyComputer: FullTrust", _
+            "1.2. VALDEZO_Products: Zone - Internet: FullTrust"), Policy())
+    End Sub
+
+End Class
