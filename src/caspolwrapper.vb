@@ -124,14 +124,18 @@ End Class
             Dim psi As System.Diagnostics.ProcessStartInfo
             psi = CreateStartInfo(args)
             psi.RedirectStandardOutput = True
-            Dim p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
-            ' Waits at most 10000 ms, or 10 seconds. Caspol output is returned only if it exits
-            ' within that time.
-            If p.WaitForExit(10000) Then
-                Return p.StandardOutput.ReadToEnd
-            Else
-                Throw New ApplicationException(".Net Code Access permission utility timed out.")
-            End If
+            Using p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
+                ' The output is read while caspol runs, so a long listing cannot fill the pipe and
+                ' stall it. Waits at most 10000 ms, or 10 seconds. Caspol output is returned only
+                ' if it exits within that time; otherwise caspol is stopped.
+                Dim output As System.Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync
+                If p.WaitForExit(10000) Then
+                    Return output.Result
+                Else
+                    p.Kill()
+                    Throw New ApplicationException(".Net Code Access permission utility timed out.")
+                End If
+            End Using
         End Function
 
         Private Shared Function CreateStartInfo(ByVal args As String) As System.Diagnostics.ProcessStartInfo

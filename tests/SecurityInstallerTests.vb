@@ -62,4 +62,17 @@ Public Class SecurityInstallerTests
             "1.2. VALDEZO_Products: Zone - Internet: FullTrust"), Policy())
     End Sub
 
+    <Fact()> _
+    Public Sub GroupListingLongerThanThePipeIsRead()
+        ' 100 groups with long names make a listing of about 100 KB, more than a pipe holds.
+        Dim args As New Text.StringBuilder("-machine -quiet")
+        For i As Integer = 1 To 100
+            args.Append(" -addgroup 1. -zone Internet Nothing -name Group" & i & New String("x"c, 1000))
+        Next
+        Run(_caspolPath, args.ToString)
+        CaspolInstaller.SetSecurity()
+        Assert.EndsWith("1.101. My_Computer_Zone: Zone - MyComputer: FullTrust" & vbCrLf & _
+            ProductsRow.Replace("1.2.", "1.102.") & vbCrLf & "Success" & vbCrLf, Policy())
+    End Sub
+
 End Class
