@@ -126,10 +126,11 @@ End Class
             psi.RedirectStandardOutput = True
             Using p As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
                 ' The output is read while caspol runs, so a long listing cannot fill the pipe and
-                ' stall it. Waits at most 10000 ms, or 10 seconds. Caspol output is returned only
-                ' if it exits within that time; otherwise caspol is stopped.
+                ' stall it. Waits at most 10000 ms, or 10 seconds, then stops caspol. Caspol output is
+                ' returned only if it exits within that time and reports success.
                 Dim output As System.Threading.Tasks.Task(Of String) = p.StandardOutput.ReadToEndAsync
                 If p.WaitForExit(10000) Then
+                    If p.ExitCode <> 0 Then Throw New ApplicationException(".Net Code Access permission utility failed: " & output.Result)
                     Return output.Result
                 Else
                     p.Kill()

@@ -75,4 +75,12 @@ Public Class SecurityInstallerTests
             ProductsRow.Replace("1.2.", "1.102.") & vbCrLf & "Success" & vbCrLf, Policy())
     End Sub
 
+    <Fact()> _
+    Public Sub CaspolErrorIsThrown()
+        ' A policy without the root group 1. makes caspol refuse -addgroup 1.
+        IO.File.WriteAllText(IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.policy"), "")
+        Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(Sub() CaspolInstaller.SetSecurity())
+        Assert.Contains("ERROR: CodeGroup 1. was not found", ex.Message)
+    End Sub
+
 End Class
