@@ -5,10 +5,11 @@
 Public Class SecurityInstallerTests
 
     Private Shared _caspolPath As String = IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.exe")
+    Private Shared _policyPath As String = IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.policy")
     Private Shared _programPath As String = GetType(CaspolInstaller).Assembly.Location
 
     Public Sub New()
-        IO.File.Delete(IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.policy"))
+        IO.File.Delete(_policyPath)
     End Sub
 
     Private Shared Function Run(ByVal file As String, ByVal args As String) As String
@@ -78,7 +79,7 @@ Public Class SecurityInstallerTests
     <Fact()> _
     Public Sub CaspolErrorIsThrown()
         ' A policy without the root group 1. makes caspol refuse -addgroup 1.
-        IO.File.WriteAllText(IO.Path.Combine(RuntimeEnvironment.GetRuntimeDirectory, "caspol.policy"), "")
+        IO.File.WriteAllText(_policyPath, "")
         Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(Sub() CaspolInstaller.SetSecurity())
         Assert.Contains("ERROR: CodeGroup 1. was not found", ex.Message)
     End Sub
