@@ -196,16 +196,16 @@ End Class
         Public Shared Sub CreateMyComputerFullTrustGroup()
             ' Quiet mode skips caspol's confirmation prompt, which would otherwise wait for input
             ' that a hidden, redirected process cannot get.
-            Dim results As String = Run("-machine -quiet -addgroup 1. -zone ""MyComputer"" ""FullTrust"" -name ""My_Computer_Zone""")
+            Run("-machine -quiet -addgroup 1. -zone ""MyComputer"" ""FullTrust"" -name ""My_Computer_Zone""")
         End Sub
 
         Public Shared Sub ChangeMyComputerToFullTrust()
-            Dim results As String = Run("-machine -quiet -chggroup ""My_Computer_Zone"" -zone ""MyComputer"" ""FullTrust""")
+            Run("-machine -quiet -chggroup ""My_Computer_Zone"" -zone ""MyComputer"" ""FullTrust""")
         End Sub
 
 
         Public Shared Sub CreateStrongNameFullTrustGroup(ByVal groupName As String, ByVal assemblyFile As String)
-            Dim results As String = Run(String.Format("-machine -quiet -addgroup 1. -strong -file ""{0}"" -noname -noversion ""FullTrust"" -name ""{1}""", assemblyFile, groupName))
+            Run(String.Format("-machine -quiet -addgroup 1. -strong -file ""{0}"" -noname -noversion ""FullTrust"" -name ""{1}""", assemblyFile, groupName))
         End Sub
 
         ''' <summary>
