@@ -159,7 +159,7 @@ End Class
             Dim i As Integer = results.IndexOf(leadin)
             If i <> -1 Then
                 Dim rows() As String = StringSplit(results.Substring(i + leadin.Length).Trim, ControlChars.CrLf)
-                Dim row As String, label As String, name As String, com As Integer
+                Dim row As String, label As String, name As String, colon As Integer
                 For Each row In rows
                     row = row.Trim
                     ' Only rows whose label starts with "1" are read as code groups. A row "1.2.
@@ -168,10 +168,10 @@ End Class
                         i = row.IndexOf(" "c)
                         If i <> -1 Then
                             label = row.Substring(0, i).Trim
-                            com = row.IndexOf(":"c)
-                            If com <> -1 Then
-                                name = row.Substring(i + 1, com - i - 1).Trim
-                                l.Add(New CaspolWrapper.Group(label, name, row.Substring(com + 1).Trim))
+                            colon = row.IndexOf(":"c)
+                            If colon <> -1 Then
+                                name = row.Substring(i + 1, colon - i - 1).Trim
+                                l.Add(New CaspolWrapper.Group(label, name, row.Substring(colon + 1).Trim))
                             End If
                         End If
                     End If
